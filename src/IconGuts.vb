@@ -186,10 +186,11 @@ Public Class IconImage
             Me._bitCount = .ReadInt16
             If .ReadInt32 <> 0 Then IconFile.ThrowInvalidFormat(New IOException("The Compression Int32 of the BitmapInfoHeader was not 0.  This icon may be compressed."))
             Me._bhSizeImage = .ReadInt32
-            ' Skips the resolution and colour-used fields to reach the palette or pixel data.
+            ' Skips the resolution and important-colour fields to reach the palette or pixel
+            ' data. The colour-used field is the number of palette entries stored, 0 for all.
             .ReadInt32()
             .ReadInt32()
-            .ReadInt32()
+            Dim coloursUsed As Integer = .ReadInt32()
             .ReadInt32()
 
             'Read the bitmap
@@ -199,9 +200,9 @@ Public Class IconImage
             Me._colourIndicies = New Integer(Me._width - 1, Me._height - 1) {}
 
             If PixelFormat = Imaging.PixelFormat.Format4bppIndexed Then
-                ' A 4-bit palette has at most 16 entries and is capped by the directory count.
-                ' For example, a count of 16 gives 16 entries.
-                Me._colours = New Color(CInt(Math.Min(2 ^ Me._bitCount - 1, Me._colorCount - 1))) {}
+                ' A 4-bit palette has at most 16 entries and is capped by the header's colour-used
+                ' count. For example, a count of 0 or 16 gives 16 entries.
+                Me._colours = New Color(CInt(Math.Min(2 ^ Me._bitCount - 1, If(coloursUsed = 0, 16, coloursUsed) - 1))) {}
             ElseIf PixelFormat = Imaging.PixelFormat.Format8bppIndexed Then
                 ' An 8-bit palette is always read as 256 entries.
                 Me._colours = New Color(CInt(2 ^ Me._bitCount - 1)) {}

@@ -34,9 +34,14 @@ Public Class IconTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub DecodesEveryFormatWithItsMask()
-        Dim file As New IconFile(New MemoryStream(TestIcon.Write(Four)))
+    <Theory>
+    <InlineData(16)>
+    <InlineData(0)>
+    Public Sub DecodesEveryFormatWithItsMask(ByVal colourCount As Byte)
+        ' The 4-bit entry's directory colour count; its 16-colour palette is stored either way.
+        Dim data As Byte() = TestIcon.Write(Four)
+        data(6 + 16 * 3 + 2) = colourCount
+        Dim file As New IconFile(New MemoryStream(data))
         For i = 0 To Four.Length - 1
             Dim image As IconImage = file.Entries(i)
             Assert.Equal(Four(i).ImageData().Length, image.SizeLogical)
