@@ -123,20 +123,20 @@ Public Class IconFile
 
 
         'Find the closest image matching the given criteria
-        Dim i2 As Integer
-        ' Skips entries wider than requested. If every entry is wider, i2 runs past the list
+        Dim index As Integer
+        ' Skips entries wider than requested. If every entry is wider, index runs past the list
         ' and the indexer throws.
-        While size.Width < sizes(i2).Width
-            i2 += 1
+        While size.Width < sizes(index).Width
+            index += 1
         End While
-        Dim matchingWidth As Integer = sizes(i2).Width
-        While pixelformat < pfs(i2)
-            i2 += 1
+        Dim matchingWidth As Integer = sizes(index).Width
+        While pixelformat < pfs(index)
+            index += 1
         End While
 
         ' Recurses with a pair taken from a real entry, so the call ends in the exact-match
         ' loop.
-        Return GetIcon(sizes(i2), pfs(i2))
+        Return GetIcon(sizes(index), pfs(index))
     End Function
 End Class
 
@@ -262,10 +262,10 @@ Public Class IconImage
                                     ' The high nibble is the left pixel. For example, 0x3A
                                     ' gives 3 and then 10. Bytes below 16 are handled above
                                     ' because their hex string has one digit.
-                                    Dim x2 As String = indicies(i).ToString("x")
+                                    Dim hex As String = indicies(i).ToString("x")
                                     'find colors
-                                    Me._colourIndicies(x, y) = CInt("&H" & x2.Substring(0, 1))
-                                    Me._colourIndicies(x + 1, y) = CInt("&H" & x2.Substring(1, 1))
+                                    Me._colourIndicies(x, y) = CInt("&H" & hex.Substring(0, 1))
+                                    Me._colourIndicies(x + 1, y) = CInt("&H" & hex.Substring(1, 1))
                                 End If
 
                                 x += 2
