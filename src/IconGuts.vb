@@ -244,8 +244,7 @@ Public Class IconImage
                     Dim x As Int32 = 0
                     While x < Me._width - 1
                         'Each group of 4 bytes holds 4 indicies for 8 bit or 8 indicies for 4 bit
-                        Dim value() As Byte = {.ReadByte(), .ReadByte(), .ReadByte(), .ReadByte()}
-                        Dim indicies() As Byte = value
+                        Dim indicies() As Byte = {.ReadByte(), .ReadByte(), .ReadByte(), .ReadByte()}
 
                         For i = 0 To 3
                             If PixelFormat = Imaging.PixelFormat.Format8bppIndexed Then
