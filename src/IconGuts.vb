@@ -301,17 +301,15 @@ Public Class IconImage
                 End While
             Next
 
-            ' Here y walks columns and x walks rows, matching the (column, row) layout of
-            ' _colourIndicies.
-            For y = 0 To Me._width - 1
-                For x = 0 To Me._height - 1
-                    If Me._colourIndicies(y, x) = -1 Then
-                        Me._icon.SetPixel(y, x, Color.Transparent)
+            For x = 0 To Me._width - 1
+                For y = 0 To Me._height - 1
+                    If Me._colourIndicies(x, y) = -1 Then
+                        Me._icon.SetPixel(x, y, Color.Transparent)
                     Else
-                        Me._icon.SetPixel(y, x, Me._colours(Me._colourIndicies(y, x)))
+                        Me._icon.SetPixel(x, y, Me._colours(Me._colourIndicies(x, y)))
                     End If
                 Next
-            Next y
+            Next x
             stream.Position = savedPosition
         End With
     End Sub
