@@ -49,12 +49,12 @@ Public Class IconFile
             If .ReadInt16() <> 1 Then ThrowInvalidFormat(New IOException("The Type Int16 was not 1.  This may be a cursor file"))
 
             count = .ReadInt16()
-            ' A negative count is not caught. CInt(count - 1) is then below zero, so the loop
+            ' A negative count is not caught. count - 1 is then below zero, so the loop
             ' reads no entries.
             If count = 0 Then ThrowInvalidFormat(New IOException("The Count Int16 was 0.  There are no icons in this file"))
 
             'Read the entries
-            For i = 0 To CInt(count - 1)
+            For i = 0 To count - 1
                 Debug.WriteLine(i)
                 ' Each IconImage reads its 16-byte directory entry and then restores the
                 ' stream position. That way the next iteration continues at the following
@@ -353,7 +353,7 @@ Public Class IconImage
     ''' </summary>
     Public ReadOnly Property SizePhysical() As Size
         Get
-            Return New Size(CInt(Me._width), CInt(Me._height))
+            Return New Size(Me._width, Me._height)
         End Get
     End Property
 End Class
