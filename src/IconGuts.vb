@@ -284,11 +284,11 @@ Public Class IconImage
                 Dim x As Integer = 0
                 While x < Me._width - 1
                     Dim value() As Byte = {.ReadByte(), .ReadByte(), .ReadByte(), .ReadByte()}
-                    Dim pixel As New Collections.BitArray(value)
+                    Dim maskBits As New Collections.BitArray(value)
                     Dim i As Integer = 0
-                    While i < pixel.Length - 1 And x < Me._width - 1
+                    While i < maskBits.Length - 1 And x < Me._width - 1
                         For a = 0 To 7
-                            If pixel(i) Then
+                            If maskBits(i) Then
                                 ' BitArray bit 0 is the lowest bit of the first byte, while
                                 ' the highest bit is the leftmost pixel. For example, 0x80
                                 ' sets bit 7, which marks pixel x.
